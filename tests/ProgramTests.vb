@@ -23,8 +23,10 @@ Public Class ProgramTests
             ' Keys sent in calls of their own go through XTEST to the focused window.
             XDo("search --sync --name Molimo windowfocus --sync")
             Array.ForEach(calls, AddressOf XDo)
-            If greska Then XDo("search --sync --name ^Gre windowfocus --sync")
-            If greska Then XDo("key Return")
+            If greska Then
+                XDo("search --sync --name ^Gre windowfocus --sync")
+                XDo("key Return")
+            End If
             Assert.True(program.WaitForExit(30000))
         Finally
             If Not program.HasExited Then program.Kill()
