@@ -31,7 +31,7 @@ Module Module1
             ' CodeBase is a file URI, so the first colon ends the scheme; e.g. "file:\C:\App"
             ' gives index 4, and skipping two characters leaves "C:\App".
             Dim str As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase)
-            Dim zav As Integer = str.IndexOf(":".ToCharArray)
+            Dim zav As Integer = str.IndexOf(":")
             currentFolder = str.Substring(zav + 2)
         End Try
 
