@@ -31,8 +31,8 @@ Module Module1
             ' CodeBase is a file URI, so the first colon ends the scheme; e.g. "file:\C:\App"
             ' gives index 4, and skipping two characters leaves "C:\App".
             Dim str As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase)
-            Dim zav As Integer = str.IndexOf(":")
-            currentFolder = str.Substring(zav + 2)
+            Dim schemeEnd As Integer = str.IndexOf(":")
+            currentFolder = str.Substring(schemeEnd + 2)
         End Try
 
         Dim Dialog As New OpenFileDialog
